@@ -250,7 +250,7 @@ Public Class CGPS
                     RaiseEvent NewTrame(lTrame)
                     Select Case lTrame.Substring(0, 6)
                         Case "GPRMC,"
-                            Dim lInfo As InfoRMC
+                            Dim lInfo As InfoRMC = Nothing
                             Try
                                 ' A malformed RMC sentence is dropped without an event.
                                 lInfo = New InfoRMC(lTrame, pSeparateurDecimal)
