@@ -21,7 +21,7 @@ Public Class CGPSTests
             Environment.SetEnvironmentVariable("DIGIPS_SERIAL_DIR", bench.PortFolder)
             File.WriteAllText(bench.PortPath(5), Rmc & vbCrLf)
             Dim trames As New List(Of String), infos As New List(Of CGPS.InfoRMC), timeouts As Integer
-            Dim gps As New CGPS With {.Port = 6, .BaudRate = 4800, .Interval = 50, .Timeout = 500}
+            Dim gps As New CGPS With {.Port = 6, .BaudRate = 4800, .Interval = 50, .Timeout = 1000}
             AddHandler gps.NewTrame, Sub(t) trames.Add(t)
             AddHandler gps.NewInfoRMC, Sub(i) infos.Add(i)
             AddHandler gps.TimeoutOccurs, Sub() timeouts += 1
@@ -30,7 +30,8 @@ Public Class CGPSTests
             gps.Port = 5
             Assert.True(gps.Start())
             Assert.True(gps.IsRunning)
-            Pump(Function() timeouts >= 2, 3000)
+            ' Timeouts repeat once a second while the port is silent: two by 2.6 s.
+            Pump(Function() False, 2600)
             gps.Stop()
 
             Assert.False(gps.IsRunning)
