@@ -1,7 +1,6 @@
 /* Stand-in for Coredll, Windows CE's system library: only the members DigiPS calls.
  * A named mutex is an exclusive lock on the file /tmp/<name>.mutex, held until the process
  * that took it ends. */
-#include <errno.h>
 #include <fcntl.h>
 #include <stdio.h>
 #include <sys/file.h>
