@@ -91,7 +91,7 @@ Public Class CGPS
             ByVal wByteSize As Byte, _
             ByVal wStopBits As String) As IntPtr
     Private Declare Sub Serial_Close Lib "Serial.dll" Alias "SerialClose" (ByVal wHandle As IntPtr)
-    Private Declare Function Serial_Write Lib "Serial.dll" Alias "SerialWrite (ByVal wHandle As IntPtr, ByVal wBuffer As String) As Boolean" ()
+    Private Declare Function Serial_Write Lib "Serial.dll" Alias "SerialWrite" (ByVal wHandle As IntPtr, ByVal wBuffer As String) As Boolean
     Private Declare Function Serial_Read Lib "Serial.dll" Alias "SerialRead" (ByVal wHandle As IntPtr, ByVal wInBuffer As String, ByVal wInBufferSize As Integer) As Integer
     Private Declare Function Serial_ReadBytes Lib "Serial.dll" Alias "SerialRead2" (ByVal wHandle As IntPtr, ByVal wBuffer As Byte(), ByVal wInbufferSize As Integer) As Integer
     Private Declare Sub Serial_ClearInBuffer Lib "Serial.dll" Alias "SerialClearInBuffer" (ByVal wHandle As IntPtr)
