@@ -99,8 +99,7 @@ Public Class CGPS
 #End Region
 
     Private Shared Function ToUnit(ByVal wDeg As Single, ByVal wMin As Single) As Single
-        Dim Result As Single = wDeg + wMin / 60
-        Return Result
+        Return wDeg + wMin / 60
     End Function
 
 #Region " Serial.dll "

@@ -197,7 +197,7 @@ Module MainModule
         Return Found
     End Function
 
-    Private Function WaitForNewGpsTrame(ByVal wPort As Integer, ByVal wTimeout As Integer)
+    Private Function WaitForNewGpsTrame(ByVal wPort As Integer, ByVal wTimeout As Integer) As Boolean
         Dim debut As Long
         LeGPS.Port = wPort
         If Not LeGPS.Start() Then Return False
